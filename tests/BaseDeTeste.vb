@@ -34,24 +34,25 @@ Public Class BaseDeTeste
         ' Um: month 3 and an earlier month in each of the four years, and sales outside them.
         Documento(1, #3/5/2026#, "V1", "C1", 2, {"A1", 5, 100})
         Documento(2, #1/10/2026#, "V1", "C1", 2, {"A1", 1, 20})
-        Documento(4, #3/5/2025#, "V1", "C1", 2, {"A1", 1, 30})
-        Documento(5, #2/5/2025#, "V1", "C1", 2, {"A1", 1, 4})
-        Documento(6, #3/5/2024#, "V1", "C1", 2, {"A1", 1, 50})
-        Documento(7, #1/5/2024#, "V1", "C1", 2, {"A1", 1, 6})
-        Documento(8, #3/5/2023#, "V1", "C1", 2, {"A1", 1, 70})
-        Documento(9, #1/5/2023#, "V1", "C1", 2, {"A1", 1, 8})
-        Documento(10, #3/5/2022#, "V1", "C1", 2, {"A1", 1, 9000})
+        Documento(3, #3/5/2025#, "V1", "C1", 2, {"A1", 1, 30})
+        Documento(4, #2/5/2025#, "V1", "C1", 2, {"A1", 1, 4})
+        Documento(5, #3/5/2024#, "V1", "C1", 2, {"A1", 1, 50})
+        Documento(6, #1/5/2024#, "V1", "C1", 2, {"A1", 1, 6})
+        Documento(7, #3/5/2023#, "V1", "C1", 2, {"A1", 1, 70})
+        Documento(8, #1/5/2023#, "V1", "C1", 2, {"A1", 1, 8})
+        Documento(9, #3/5/2022#, "V1", "C1", 2, {"A1", 1, 9000})
         For iAno = 2023 To 2026
-            Documento(iAno, New Date(iAno, 4, 1), "V1", "C1", 2, {"A1", 50, 1000})
+            Documento(iAno * 10, New Date(iAno, 4, 1), "V1", "C1", 2, {"A1", 50, 1000})
+            ' Dois: each tpfstc, and Tres: a country missing from PAISES, and articles cancelled
+            ' or missing from ARTIGOS, in month 3 of each year.
+            Documento(iAno * 10 + 1, New Date(iAno, 3, 6), "V1", "C2", 2, {"A2", 1, 100})
+            Documento(iAno * 10 + 2, New Date(iAno, 3, 7), "V1", "C2", 1, {"A2", 1, 10})
+            Documento(iAno * 10 + 3, New Date(iAno, 3, 8), "V1", "C2", 3, {"A2", 1, 1})
+            Documento(iAno * 10 + 4, New Date(iAno, 3, 10), "V1", "C3", 2, {"A1", 1, 40}, {"A9", 1, 1000}, {"ZZ", 1, 2000})
         Next
-        ' Dois: each tpfstc from Ana, and a sale from Bruno.
-        Documento(11, #3/6/2026#, "V1", "C2", 2, {"A2", 1, 100})
-        Documento(12, #3/7/2026#, "V1", "C2", 1, {"A2", 1, 10})
-        Documento(13, #3/8/2026#, "V1", "C2", 3, {"A2", 1, 1})
-        Documento(14, #3/9/2026#, "V2", "C2", 2, {"A2", 2, 1000})
-        ' Tres: a country missing from PAISES, and articles cancelled or missing from ARTIGOS.
-        Documento(15, #3/10/2026#, "V1", "C3", 2, {"A1", 1, 40}, {"A9", 1, 1000}, {"ZZ", 1, 2000})
-        Documento(16, #3/11/2026#, "V1'A", "C4", 2, {"A1", 1, 5})
+        ' Quatro: sales from two salespeople in iAno only.
+        Documento(11, #3/11/2026#, "V1'A", "C4", 2, {"A1", 1, 5})
+        Documento(12, #3/9/2026#, "V2", "C4", 2, {"A2", 2, 1000})
     End Sub
 
     Private Sub Documento(ByVal iNum As Integer, ByVal dData As Date, ByVal sVend As String, ByVal sCli As String,

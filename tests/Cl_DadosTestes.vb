@@ -7,8 +7,8 @@ Public Class Cl_DadosTestes
         Return Tabela.Rows.Cast(Of DataRow).Select(Function(r) r(sColuna)).ToArray()
     End Function
 
-    Private Shared Function Linha(ByVal Tabela As DataTable, ByVal sCliente As String, Optional ByVal sVendedor As String = Nothing) As DataRow
-        Return Tabela.Rows.Cast(Of DataRow).Single(Function(r) r("Cliente") = sCliente AndAlso (sVendedor Is Nothing OrElse r("Vendedor") = sVendedor))
+    Private Shared Function Linha(ByVal Tabela As DataTable, ByVal sCliente As String) As DataRow
+        Return Tabela.Select("Cliente = '" & sCliente & "'").Single()
     End Function
 
     ' One test a job.
@@ -37,7 +37,7 @@ Public Class Cl_DadosTestes
     Public Sub Ler_Por_Vendedor_DevolveUmaLinhaPorVendedorECliente()
         Dim Tabela = Dados.Ler_Por_Vendedor(2026, 3, "", "")
         Assert.Equal({"Ana", "Ana", "Ana", "Bruno", "Dora"}, Coluna(Tabela, "Vendedor"))
-        Assert.Equal({"Dois", "Tres", "Um", "Dois", "Quatro"}, Coluna(Tabela, "Cliente"))
+        Assert.Equal({"Dois", "Tres", "Um", "Quatro", "Quatro"}, Coluna(Tabela, "Cliente"))
         Assert.Equal(120D, CDec(Linha(Tabela, "Um")("VendasAc")))
     End Sub
 
@@ -48,46 +48,57 @@ Public Class Cl_DadosTestes
         Assert.Equal(100D, CDec(Linha(Tabela, "Um")("VendasM")))
     End Sub
 
-    ' The rules that both reports rest on.
+    ' The rules that both reports rest on, in each of the four year columns.
+
+    Private Shared Function Anos(ByVal Linha As DataRow, ByVal sColuna As String) As Object()
+        Return {"", "_1", "_2", "_3"}.Select(Function(s) Linha(sColuna & s)).ToArray()
+    End Function
+
+    Private Function Relatorios() As DataTable()
+        Return {Dados.Ler_Por_Vendedor(2026, 3, "", ""), Dados.Ler_Por_Pais(2026, 3, "", "")}
+    End Function
 
     <Fact>
     Public Sub Tpfstc2Soma_1E3Subtraem()
-        Dim Vendedor = Linha(Dados.Ler_Por_Vendedor(2026, 3, "", ""), "Dois", "Ana")
-        Assert.Equal(89D, CDec(Vendedor("VendasM")))
-        Assert.Equal(-10D, CDec(Vendedor("PC")))
-        Dim Pais = Linha(Dados.Ler_Por_Pais(2026, 3, "", ""), "Dois")
-        Assert.Equal(1089D, CDec(Pais("VendasM")))
-        Assert.Equal(10D, CDec(Pais("PC")))
+        For Each Tabela In Relatorios()
+            Dim Dois = Linha(Tabela, "Dois")
+            Assert.Equal({89D, 89D, 89D, 89D}, Anos(Dois, "VendasM"))
+            Assert.Equal({89D, 89D, 89D, 89D}, Anos(Dois, "VendasAc"))
+            Assert.Equal({-10D, -10D, -10D, -10D}, Anos(Dois, "PC"))
+        Next
     End Sub
 
     <Fact>
     Public Sub ArtigoAnuladoOuEmFaltaFicaDeFora()
-        Assert.Equal(40D, CDec(Linha(Dados.Ler_Por_Vendedor(2026, 3, "", ""), "Tres")("VendasM")))
-        Assert.Equal(40D, CDec(Linha(Dados.Ler_Por_Pais(2026, 3, "", ""), "Tres")("VendasM")))
+        For Each Tabela In Relatorios()
+            Dim Tres = Linha(Tabela, "Tres")
+            Assert.Equal({40D, 40D, 40D, 40D}, Anos(Tres, "VendasM"))
+            Assert.Equal({40D, 40D, 40D, 40D}, Anos(Tres, "VendasAc"))
+            Assert.Equal({2.4D, 2.4D, 2.4D, 2.4D}, Anos(Tres, "PC"))
+        Next
     End Sub
 
     <Fact>
     Public Sub MesEAcumuladoEmCadaAno()
-        For Each Tabela In {Dados.Ler_Por_Vendedor(2026, 3, "", ""), Dados.Ler_Por_Pais(2026, 3, "", "")}
+        For Each Tabela In Relatorios()
             Dim Um = Linha(Tabela, "Um")
-            Assert.Equal({100D, 120D, 30D, 34D, 50D, 56D, 70D, 78D},
-                {Um("VendasM"), Um("VendasAc"), Um("VendasM_1"), Um("VendasAc_1"),
-                 Um("VendasM_2"), Um("VendasAc_2"), Um("VendasM_3"), Um("VendasAc_3")})
+            Assert.Equal({100D, 30D, 50D, 70D}, Anos(Um, "VendasM"))
+            Assert.Equal({120D, 34D, 56D, 78D}, Anos(Um, "VendasAc"))
         Next
     End Sub
 
     <Fact>
     Public Sub CustoEQuantidadeVezesPcmpsiva()
-        For Each Tabela In {Dados.Ler_Por_Vendedor(2026, 3, "", ""), Dados.Ler_Por_Pais(2026, 3, "", "")}
-            Dim Um = Linha(Tabela, "Um")
-            Assert.Equal({14.4D, 4.8D, 4.8D, 4.8D}, {Um("PC"), Um("PC_1"), Um("PC_2"), Um("PC_3")})
+        For Each Tabela In Relatorios()
+            Assert.Equal({14.4D, 4.8D, 4.8D, 4.8D}, Anos(Linha(Tabela, "Um"), "PC"))
         Next
     End Sub
 
     <Fact>
     Public Sub ValorSemLinhasEDBNull()
-        Assert.IsType(Of DBNull)(Linha(Dados.Ler_Por_Vendedor(2026, 3, "", ""), "Tres")("VendasM_1"))
-        Assert.IsType(Of DBNull)(Linha(Dados.Ler_Por_Pais(2026, 3, "", ""), "Tres")("VendasM_1"))
+        For Each Tabela In Relatorios()
+            Assert.All(Tabela.Select("Cliente = 'Quatro'"), Sub(r) Assert.IsType(Of DBNull)(r("VendasM_1")))
+        Next
     End Sub
 
     <Fact>
@@ -105,12 +116,13 @@ Public Class Cl_DadosTestes
     <Fact>
     Public Sub Ler_Por_Pais_SomaOClienteDeTodosOsVendedores()
         Dim Tabela = Dados.Ler_Por_Pais(2026, 3, "", "")
-        Assert.Equal(1089D, CDec(Linha(Tabela, "Dois")("VendasAc")))
+        Assert.Equal(1005D, CDec(Linha(Tabela, "Quatro")("VendasAc")))
     End Sub
 
     <Fact>
     Public Sub PaisEmFaltaEmPaisesFicaNulo()
-        Assert.IsType(Of DBNull)(Linha(Dados.Ler_Por_Vendedor(2026, 3, "", ""), "Tres")("Pais"))
-        Assert.IsType(Of DBNull)(Linha(Dados.Ler_Por_Pais(2026, 3, "", ""), "Tres")("Pais"))
+        For Each Tabela In Relatorios()
+            Assert.IsType(Of DBNull)(Linha(Tabela, "Tres")("Pais"))
+        Next
     End Sub
 End Class
