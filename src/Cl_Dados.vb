@@ -126,10 +126,10 @@ Public Class Cl_Dados
         sSql += " And Month(c.Data) <= " & iMes & " "
         sSql += " And (c.AREAG = 4) And (c.TPTERC = 2) And (c.NATCONTA = 1) And (c.NVIAS <> - 1)"
 
-        ' The range is applied when either bound is given. Both bounds are inclusive and compared
-        ' as strings on the salesperson code. Single quotes are doubled so that a quote in a bound
-        ' stays inside the SQL literal.
-        If sPrVend <> "" Or sUltVend <> "" Then sSql += " and c.Vendedor>='" & Replace(sPrVend, "'", "''") & "' and c.Vendedor<='" & Replace(sUltVend, "'", "''") & "' "
+        ' The range is applied when either bound is given, and an empty last bound leaves it open
+        ' at the top. Both bounds are inclusive and compared as strings on the salesperson code.
+        ' Single quotes are doubled so that a quote in a bound stays inside the SQL literal.
+        If sPrVend <> "" Or sUltVend <> "" Then sSql += " and c.Vendedor>='" & Replace(sPrVend, "'", "''") & "' " & If(sUltVend <> "", " and c.Vendedor<='" & Replace(sUltVend, "'", "''") & "' ", "")
 
         ' Grouping by VENDEDOR and TERCEIRO makes each pair one row. The name and country columns
         ' are listed because they are selected, and they do not split rows further.
@@ -260,9 +260,10 @@ Public Class Cl_Dados
         ' Pais.
         sSql += " Left outer Join PAISES as p ON p.COD=cl.PAIS  "
         sSql += " where c.ANO >= " & CInt(iAno - 3) & " And c.Ano <= " & CInt(iAno) & " And Month(c.Data) <= " & iMes & " And (c.AREAG = 4) And (c.TPTERC = 2) And (c.NATCONTA = 1) And (c.NVIAS <> -1) "
-        ' The range compares country descriptions, not codes, as inclusive strings. When a bound
-        ' is given, customers with no matching PAISES row have a NULL Descr and drop out.
-        If sPrPais <> "" Or sUltPais <> "" Then sSql += " and p.Descr>='" & Replace(sPrPais, "'", "''") & "' and p.Descr<='" & Replace(sUltPais, "'", "''") & "' "
+        ' The range compares country descriptions, not codes, as inclusive strings, and an empty
+        ' last bound leaves it open at the top. When a bound is given, customers with no matching
+        ' PAISES row have a NULL Descr and drop out.
+        If sPrPais <> "" Or sUltPais <> "" Then sSql += " and p.Descr>='" & Replace(sPrPais, "'", "''") & "' " & If(sUltPais <> "", " and p.Descr<='" & Replace(sUltPais, "'", "''") & "' ", "")
 
         ' Grouped by customer and country only, which keeps one row per customer across all
         ' salespeople.

@@ -105,12 +105,14 @@ Public Class Cl_DadosTestes
     Public Sub IntervaloDeVendedoresPorCodigoInclusivo()
         Dim Tabela = Dados.Ler_Por_Vendedor(2026, 3, "V1'A", "V1'A")
         Assert.Equal({"Quatro"}, Coluna(Tabela, "Cliente"))
+        Assert.Equal({"Bruno", "Dora"}, Coluna(Dados.Ler_Por_Vendedor(2026, 3, "V1'A", ""), "Vendedor"))
     End Sub
 
     <Fact>
     Public Sub IntervaloDePaisesPorDescricaoInclusivo()
         Dim Tabela = Dados.Ler_Por_Pais(2026, 3, "Ilha d'Madeira", "Ilha d'Madeira")
         Assert.Equal({"Quatro"}, Coluna(Tabela, "Cliente"))
+        Assert.Equal({"Quatro", "Um"}, Coluna(Dados.Ler_Por_Pais(2026, 3, "Ilha d'Madeira", ""), "Cliente"))
     End Sub
 
     <Fact>
