@@ -11,7 +11,7 @@ Public Class Cl_DadosTestes
         Return Tabela.Select("Cliente = '" & sCliente & "'").Single()
     End Function
 
-    ' One test a job.
+    ' One test for each function of Cl_Dados.
 
     <Fact>
     Public Sub ListaVendedores_DevolveCodigoENomePorCodigo()
